@@ -618,10 +618,6 @@ Public Class AddinModule
 
                     Dim names As Excel.Names = wrkSht.Names
                     If names.Count > 0 Then
-                        ' The count includes every sheet-level name, not only the ones written
-                        ' out. The "no cell" message therefore appears only when no sheet has any
-                        ' names, or when iniFieldFile is Nothing.
-                        valueCounter += names.Count
                         Dim namedRanges As New List(Of NamedRange)
                         For Each name As Object In names
                             Dim namedRange As NamedRange = Nothing
@@ -642,7 +638,9 @@ Public Class AddinModule
 
                         Next
 
-
+                        ' Only the mapped cells written out are counted, so the "no cell" message
+                        ' appears when no sheet has an ACT_ name, or when iniFieldFile is Nothing.
+                        valueCounter += namedRanges.Count
                         If namedRanges.Count > 0 Then
                             Dim currentRecordID As String = Nothing
 

@@ -52,9 +52,9 @@ Public Class ReturnedData
     Public Shared Function GetReturnedData(ByVal stringValue As String) As ReturnedData
         Dim i As New ReturnedData
         Dim ss() As String
-        ' At least eight comma-separated fields are required, or indexing throws; a comma inside
-        ' Regarding or a path shifts every later field.
-        ss = Split(stringValue, ",")
+        ' At least eight ^-separated fields, as ToString writes them, are required, or indexing
+        ' throws; a ^ inside Regarding or a path shifts every later field.
+        ss = Split(stringValue, "^")
         i.ReturnType = CType(ss(0), TypeOfReturn)
         i.MainSourceRecordType = CType(ss(1), TypeOfMainSourceRecord)
         i.MainRecordID = ss(2)
