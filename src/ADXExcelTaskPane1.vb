@@ -67,7 +67,7 @@ Public Class ADXExcelTaskPane1
                     If res = DialogResult.Yes Then
                         refCell.Value = GetValueToDisplay()
                     ElseIf res = DialogResult.No Then
-                        If refCell.Value.ToString().Substring(0, 1) <> " " Then
+                        If refCell.Value.ToString().Substring(refCell.Value.ToString().Length - 1) <> " " Then
                             prependExcelAct = " "
                         End If
                         refCell.Value = refCell.Value & prependExcelAct & GetValueToDisplay()
@@ -280,7 +280,7 @@ Public Class ADXExcelTaskPane1
                                 End Try
                                 ' now we need to determine what number it is
                                 If IsNumeric(rowValue) Then
-                                    maxValue = CInt(rowValue)
+                                    maxValue = Math.Max(maxValue, CInt(rowValue))
                                 End If
                             End If
 

@@ -86,14 +86,14 @@ Public Class PaneTests
             Assert.Equal("Last Name", Pane.lstFields.SelectedItem)
             Assert.Equal(TemplateType.Contact, Addin.currentTemplateType)
             Assert.False(Pane.rbCompanyField.Enabled)
-            ' A filled cell: No appends, Cancel leaves it.
+            ' A filled cell: No appends after one space, Cancel leaves it.
             Pane.chkMoveDown.Checked = False
             Pane.chkMoveRight.Checked = False
-            SelectCell(window, "B3")
+            SelectCell(window, "B5", "Dear ")
             Answer("No", "Cancel")
             Pane.btnInsert.PerformClick()
             Pane.btnInsert.PerformClick()
-            Assert.Equal("[[C:Contact]] [[C:Last Name]]", Addin.ExcelApp.ActiveCell.Value)
+            Assert.Equal("Dear [[C:Last Name]]", Addin.ExcelApp.ActiveCell.Value)
             Pane.lstFields.SelectedIndex = -1
             Answer("OK")
             Pane.btnInsert.PerformClick()
@@ -107,11 +107,11 @@ Public Class PaneTests
         Using window = StartExcel()
             Pane.rbOppField.PerformClick()
             Pane.lstFields.SelectedIndex = 0
-            SelectCell(window, "B3")
-            Pane.btnInsert.PerformClick()
-            SelectCell(window, "B4")
-            Pane.btnInsert.PerformClick()
-            Assert.Equal("[[O:Amount.Row2]]", Addin.ExcelApp.ActiveCell.Value)
+            For Each address In {"B4", "B3", "B5"}
+                SelectCell(window, address)
+                Pane.btnInsert.PerformClick()
+            Next
+            Assert.Equal("[[O:Amount.Row3]]", Addin.ExcelApp.ActiveCell.Value)
             Assert.Equal(TemplateType.Opportunity, Addin.currentTemplateType)
         End Using
     End Sub
