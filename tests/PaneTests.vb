@@ -144,7 +144,7 @@ Public Class PaneTests
     Public Sub TemplateTypeComesFromTheWorkbookOpenedAndFromRefresh()
         Dim folder = Prepare("Addin-OpenMode", "Edit")
         Dim workbook = Path.Combine(folder, "Quote.xlsx")
-        File.WriteAllLines(workbook, {"Sheet" & vbTab & "Sheet1", "Sheet" & vbTab & "Sheet2", "Cell" & vbTab & "A2" & vbTab & "[[G:Group]] [[Y:City]]"})
+        File.WriteAllLines(workbook, {"Sheet" & vbTab & "Sheet1", "Sheet" & vbTab & "Sheet2", "Cell" & vbTab & "A2" & vbTab & "[[G:Group]] [[Y:City]]", "Comment" & vbTab & "A2" & vbTab & "Note"})
         Using window = StartExcel(workbook)
             Assert.Equal(TemplateType.Company, Addin.currentTemplateType)
             Assert.True(Pane.rbCompanyField.Checked)

@@ -98,7 +98,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
 
         Friend Sub Notify()
-            RaiseEvent Changed()
+            If book IsNot Nothing Then RaiseEvent Changed()
         End Sub
     End Class
 
