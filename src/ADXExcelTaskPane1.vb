@@ -67,7 +67,7 @@ Public Class ADXExcelTaskPane1
                     If res = DialogResult.Yes Then
                         refCell.Value = GetValueToDisplay()
                     ElseIf res = DialogResult.No Then
-                        If refCell.Value.ToString().Substring(refCell.Value.ToString().Length - 1) <> " " Then
+                        If refCell.Value.ToString() <> String.Empty AndAlso Not refCell.Value.ToString().EndsWith(" ") Then
                             prependExcelAct = " "
                         End If
                         refCell.Value = refCell.Value & prependExcelAct & GetValueToDisplay()
@@ -133,9 +133,9 @@ Public Class ADXExcelTaskPane1
                     Exit Sub
                 End If
 
-                ' RefersTo takes the form "=Sheet1!$B$3", because Range.Address is absolute by
-                ' default.
-                ExcelApp.ActiveSheet.Names.Add(Name:=AppendName, RefersTo:=String.Format("={0}!{1}", ExcelApp.ActiveSheet.Name, refCell.Address))
+                ' RefersTo takes the form "='Sheet1'!$B$3", because Range.Address is absolute by
+                ' default; the quotes keep a sheet name with spaces or punctuation a valid reference.
+                ExcelApp.ActiveSheet.Names.Add(Name:=AppendName, RefersTo:=String.Format("='{0}'!{1}", Replace(ExcelApp.ActiveSheet.Name, "'", "''"), refCell.Address))
                 If chkComment.Checked Then
                     ' An existing comment is removed first, so the cell ends up with only the new
                     ' note.
@@ -319,11 +319,12 @@ Public Class ADXExcelTaskPane1
             For ii = 0 To aryAllNames.Count - 1
 
                 Try
-                    If aryAllNames(ii).StartsWith("ACT_", StringComparison.Ordinal) Then
+                    ' A sheet's name comes with its sheet in front, as "Sheet1!ACT_C_Last??Name".
+                    If Mid(aryAllNames(ii), InStrRev(aryAllNames(ii), "!") + 1).StartsWith("ACT_", StringComparison.Ordinal) Then
 
                         ' RefersToRange raises an error for a name that does not refer to a range.
                         ' Such a name goes to the Catch, which deletes it.
-                        If names.Item(aryAllNames(ii)).RefersToRange.Address = cell.Address Then
+                        If names.Item(aryAllNames(ii)).RefersToRange.Address = cell.Address AndAlso names.Item(aryAllNames(ii)).RefersToRange.Worksheet.Name = cell.Worksheet.Name Then
                             If Not checkAgain Then
                                 aryList.Add(aryAllNames(ii))
                             Else
@@ -354,8 +355,8 @@ Public Class ADXExcelTaskPane1
         ' False.
         For index = 1 To names.Count
             ' names.Item(index) returns a reference to the item in the Name object
-            ' collection located at position index
-            If names.Item(index).Name = sName Then
+            ' collection located at position index; a sheet's name has its sheet in front
+            If Mid(names.Item(index).Name, InStrRev(names.Item(index).Name, "!") + 1) = sName Then
                 ExistsName = True
                 Exit For
             End If

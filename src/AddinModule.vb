@@ -407,10 +407,11 @@ Public Class AddinModule
 
             Dim fi As FileInfo
             Dim filter As String = "Excel Files,*.xlsx;*.xlsm;*.xltx;*.xltm"
-            fi = New FileInfo(currentTemplateName)
+            ' Without a template name the prompt opens with no name suggested.
+            If currentTemplateName <> String.Empty Then fi = New FileInfo(currentTemplateName)
             ' GetSaveAsFilename returns the Boolean False on cancel, which CStr turns into
             ' "False". That is why the next line tests for that text.
-            Dim newTemplateName As String = CStr(ExcelApp.GetSaveAsFilename(fi.Name, filter))
+            Dim newTemplateName As String = CStr(ExcelApp.GetSaveAsFilename(If(fi Is Nothing, "", fi.Name), filter))
             If newTemplateName <> String.Empty And newTemplateName <> "False" Then
                 Try
                     ExcelApp.ActiveWorkbook.SaveAs(newTemplateName)
@@ -443,8 +444,9 @@ Public Class AddinModule
 
         End Try
         ' After a save under a new name, the previous template file is deleted, so this button
-        ' acts as a move or rename. On cancel the names still match and nothing is deleted.
-        If currentTemplateName <> suggestedName Then
+        ' acts as a move or rename. On cancel the names still match and nothing is deleted, nor
+        ' when there was no former template.
+        If currentTemplateName <> suggestedName AndAlso suggestedName <> String.Empty Then
             'remove the old template
             Dim fi As New FileInfo(suggestedName)
             If fi.Exists Then
@@ -504,10 +506,14 @@ Public Class AddinModule
             If LCase(Right(savedFileName, 4)) = ".xls" Then
                 wrkBook.SaveAs(savedFileName, FileFormat:=Excel.XlFileFormat.xlExcel8, AddToMru:=True)
             ElseIf LCase(Right(savedFileName, 5)) = ".xlsx" Then
-                ' Excel's own prompts are suppressed for the .xlsx save only.
+                ' Excel's own prompts are suppressed for the .xlsx save only, and back on even when
+                ' it fails.
                 ExcelApp.DisplayAlerts = False
-                wrkBook.SaveAs(savedFileName, FileFormat:=Excel.XlFileFormat.xlOpenXMLWorkbook, AddToMru:=True)
-                ExcelApp.DisplayAlerts = True
+                Try
+                    wrkBook.SaveAs(savedFileName, FileFormat:=Excel.XlFileFormat.xlOpenXMLWorkbook, AddToMru:=True)
+                Finally
+                    ExcelApp.DisplayAlerts = True
+                End Try
             ElseIf LCase(Right(savedFileName, 5)) = ".xlsm" Then
                 wrkBook.SaveAs(savedFileName, FileFormat:=Excel.XlFileFormat.xlOpenXMLWorkbookMacroEnabled, AddToMru:=True)
             ElseIf LCase(Right(savedFileName, 4)) = ".pdf" Then
@@ -661,9 +667,9 @@ Public Class AddinModule
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(names)
 
                 Next
-                sw.Close()
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(wrkBook)
             End If
+            sw.Close()
 
             ' An empty result removes the file just created and returns Nothing.
             If valueCounter = 0 Then

@@ -12,7 +12,7 @@ Public Class NamedRange
     Public Sub New(ByVal name As String, ByVal value As Object, ByVal recordID As String, ByVal fieldFile As Files.OldIniFile)
         Me.Value = value
         Me.RecordID = recordID
-        name = name.Substring(name.IndexOf("!") + 1)
+        name = name.Substring(name.LastIndexOf("!") + 1)
         Dim section As String = Nothing
         If name.Length > 6 AndAlso name.StartsWith("ACT_", StringComparison.Ordinal) AndAlso name(5) = "_" Then
             Select Case name(4)

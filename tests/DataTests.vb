@@ -32,6 +32,11 @@ Public Class DataTests
             Assert.Equal(4, Messages.Count)
             Assert.StartsWith("A file named", Messages.Last())
             Assert.Equal("", GetSetting("Advanced Excel Templates II\Settings", "Temp", "Return"))
+            ' A .xlsx save that fails leaves Excel's alerts on.
+            Directory.CreateDirectory(Path.Combine(folder, "Locked.xlsx"))
+            Answer("OK|Locked")
+            Assert.ThrowsAny(Of Exception)(Sub() Click(window, "Save As and Update ACT! History..."))
+            Assert.True(Addin.ExcelApp.DisplayAlerts)
         End Using
     End Sub
 

@@ -118,14 +118,15 @@ Public Class PaneTests
 
     <Fact>
     Public Sub MapNamesTheCellAndRefusesAFieldMappedElsewhere()
-        Prepare("Addin-OpenMode", "Edit")
-        Using window = StartExcel()
+        Dim workbook = Path.Combine(Prepare("Addin-OpenMode", "Edit"), "Book.xlsx")
+        File.WriteAllLines(workbook, {"Sheet" & vbTab & "Q1 Sheet"})
+        Using window = StartExcel(workbook)
             Pane.cboType.SelectedIndex = 1
             Pane.lstFields.SelectedIndex = 1
             SelectCell(window, "B3")
             Pane.btnInsert.PerformClick()
             Dim names = Addin.ExcelApp.ActiveWorkbook.Names
-            Assert.Equal("=Sheet1!$B$3", names.Item("ACT_C_Last??Name").RefersTo)
+            Assert.Equal("='Q1 Sheet'!$B$3", names.Item("'Q1 Sheet'!ACT_C_Last??Name").RefersTo)
             Assert.Equal("EXCEL->ACT!: This cell is mapped to the ACT! 'Last Name' Contact field", Addin.ExcelApp.ActiveCell.Comment.Text())
             SelectCell(window, "C3")
             Answer("OK")
@@ -136,7 +137,7 @@ Public Class PaneTests
             Pane.lstFields.SelectedIndex = 2
             Answer("Yes")
             Pane.btnInsert.PerformClick()
-            Assert.Equal({"ACT_C_Phone?..?Fax"}, names.Cast(Of Microsoft.Office.Interop.Excel.Name)().Select(Function(n) n.Name))
+            Assert.Equal({"'Q1 Sheet'!ACT_C_Phone?..?Fax"}, names.Cast(Of Microsoft.Office.Interop.Excel.Name)().Select(Function(n) n.Name))
         End Using
     End Sub
 
@@ -171,6 +172,13 @@ Public Class PaneTests
             Click(window, "Save As" & vbCr & "(To Template Folder)")
             Assert.Contains("[[C:Contact]]", File.ReadAllText(Path.Combine(folder, "New.xlsm")))
             Assert.False(File.Exists(Path.Combine(folder, "Old.xlsx")))
+        End Using
+        ' Without a template name the prompt still opens and the workbook is saved.
+        folder = Prepare("Addin-TemplateFolder", "<folder>")
+        Using window = StartExcel()
+            Answer("OK|First")
+            Click(window, "Save As" & vbCr & "(To Template Folder)")
+            Assert.True(File.Exists(Path.Combine(folder, "First.xlsx")))
         End Using
     End Sub
 End Class

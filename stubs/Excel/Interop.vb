@@ -202,7 +202,7 @@ Namespace Microsoft.Office.Interop.Excel
                         writer.WriteLine(String.Join(vbTab, "Comment", Range.CellAddress(note.Key, False), note.Value.Text()))
                     Next
                     For Each definedName In AllNames.Where(Function(n) n.Sheet Is sheet)
-                        writer.WriteLine(String.Join(vbTab, "Name", definedName.Name, definedName.RefersTo))
+                        writer.WriteLine(String.Join(vbTab, "Name", definedName.LocalName, definedName.RefersTo))
                     Next
                 Next
             End Using
@@ -314,6 +314,12 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
+        Public ReadOnly Property Worksheet As Worksheet
+            Get
+                Return Sheet
+            End Get
+        End Property
+
         Public ReadOnly Property Offset(ByVal RowOffset As Integer, ByVal ColumnOffset As Integer) As Range
             Get
                 Dim moved = New Size(ColumnOffset, RowOffset)
@@ -413,15 +419,16 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        ''' <summary>By 1-based index, or by name.</summary>
+        ''' <summary>By 1-based index, or by name (its sheet's name in front, as Name gives it).</summary>
         Public Function Item(ByVal Index As Object) As Name
             If TypeOf Index Is String Then Return List.First(Function(n) n.Name = CStr(Index))
             Return List(CInt(Index) - 1)
         End Function
 
-        ''' <summary>Makes a name of this sheet, in place of one of the same name.</summary>
+        ''' <summary>Makes a name of this sheet, in place of one of the same name; throws where RefersTo is no reference.</summary>
         Public Function Add(ByVal Name As String, ByVal RefersTo As Object) As Name
-            book.AllNames.RemoveAll(Function(n) n.Name = Name AndAlso n.Sheet Is sheet)
+            Excel.Name.Reference(CStr(RefersTo))
+            book.AllNames.RemoveAll(Function(n) n.LocalName = Name AndAlso n.Sheet Is sheet)
             Dim added As New Excel.Name(sheet, Name, CStr(RefersTo))
             book.AllNames.Add(added)
             book.App.Notify()
@@ -435,27 +442,40 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Class Name
         Friend ReadOnly Sheet As Worksheet
-        Private ReadOnly definedName As String
+        Friend ReadOnly LocalName As String
 
         Public Property RefersTo As String
 
         Friend Sub New(ByVal sheet As Worksheet, ByVal name As String, ByVal refersTo As String)
             Me.Sheet = sheet
-            definedName = name
+            LocalName = name
             Me.RefersTo = refersTo
         End Sub
 
+        ''' <summary>As Excel names a name of a sheet: "Sheet1!Print_Area", "'Q1 Sales'!Total".</summary>
         Public ReadOnly Property Name As String
             Get
-                Return definedName
+                If Regex.IsMatch(Sheet.Name, "^[A-Za-z_][A-Za-z0-9_.]*$") Then Return Sheet.Name & "!" & LocalName
+                Return "'" & Sheet.Name.Replace("'", "''") & "'!" & LocalName
             End Get
         End Property
+
+        ''' <summary>
+        ''' The parts of a reference, "=Sheet1!$B$3" or "='Q1 Sales'!$B$3": 1 the quoted sheet, 2 the
+        ''' plain one, 3 the cells. Like Excel, throws where a sheet name that isn't plain is not quoted.
+        ''' </summary>
+        Friend Shared Function Reference(ByVal refersTo As String) As Match
+            Dim m = Regex.Match(refersTo, "^=(?:'((?:[^']|'')+)'|([A-Za-z_][A-Za-z0-9_.]*))!(\$?[A-Za-z]{1,3}\$?[0-9]+(?::\$?[A-Za-z]{1,3}\$?[0-9]+)?)$")
+            If Not m.Success Then Throw New ArgumentException("The formula contains an error: " & refersTo)
+            Return m
+        End Function
 
         ''' <summary>The cells of "=Sheet!$B$3"; throws where it names no sheet or cell.</summary>
         Public ReadOnly Property RefersToRange As Range
             Get
-                Dim parts = RefersTo.TrimStart("="c).Split("!"c)
-                Return Range.At(Sheet.Book.SheetList.First(Function(s) s.Name = parts(0).Trim("'"c)), parts(1))
+                Dim m = Reference(RefersTo)
+                Dim sheetName = If(m.Groups(1).Success, m.Groups(1).Value.Replace("''", "'"), m.Groups(2).Value)
+                Return Range.At(Sheet.Book.SheetList.First(Function(s) s.Name = sheetName), m.Groups(3).Value)
             End Get
         End Property
 
