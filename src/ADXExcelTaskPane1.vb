@@ -320,11 +320,12 @@ Public Class ADXExcelTaskPane1
 
                 Try
                     ' A sheet's name comes with its sheet in front, as "Sheet1!ACT_C_Last??Name".
-                    If Mid(aryAllNames(ii), InStrRev(aryAllNames(ii), "!") + 1).StartsWith("ACT_", StringComparison.Ordinal) Then
+                    If NamedRange.LocalName(aryAllNames(ii)).StartsWith("ACT_", StringComparison.Ordinal) Then
 
                         ' RefersToRange raises an error for a name that does not refer to a range.
                         ' Such a name goes to the Catch, which deletes it.
-                        If names.Item(aryAllNames(ii)).RefersToRange.Address = cell.Address AndAlso names.Item(aryAllNames(ii)).RefersToRange.Worksheet.Name = cell.Worksheet.Name Then
+                        Dim target As Excel.Range = names.Item(aryAllNames(ii)).RefersToRange
+                        If target.Address = cell.Address AndAlso target.Worksheet.Name = cell.Worksheet.Name Then
                             If Not checkAgain Then
                                 aryList.Add(aryAllNames(ii))
                             Else
@@ -356,7 +357,7 @@ Public Class ADXExcelTaskPane1
         For index = 1 To names.Count
             ' names.Item(index) returns a reference to the item in the Name object
             ' collection located at position index; a sheet's name has its sheet in front
-            If Mid(names.Item(index).Name, InStrRev(names.Item(index).Name, "!") + 1) = sName Then
+            If NamedRange.LocalName(names.Item(index).Name) = sName Then
                 ExistsName = True
                 Exit For
             End If

@@ -407,11 +407,10 @@ Public Class AddinModule
 
             Dim fi As FileInfo
             Dim filter As String = "Excel Files,*.xlsx;*.xlsm;*.xltx;*.xltm"
-            ' Without a template name the prompt opens with no name suggested.
-            If currentTemplateName <> String.Empty Then fi = New FileInfo(currentTemplateName)
             ' GetSaveAsFilename returns the Boolean False on cancel, which CStr turns into
-            ' "False". That is why the next line tests for that text.
-            Dim newTemplateName As String = CStr(ExcelApp.GetSaveAsFilename(If(fi Is Nothing, "", fi.Name), filter))
+            ' "False". That is why the next line tests for that text. Without a template name the
+            ' prompt opens with no name suggested.
+            Dim newTemplateName As String = CStr(ExcelApp.GetSaveAsFilename(Path.GetFileName(currentTemplateName), filter))
             If newTemplateName <> String.Empty And newTemplateName <> "False" Then
                 Try
                     ExcelApp.ActiveWorkbook.SaveAs(newTemplateName)

@@ -12,7 +12,7 @@ Public Class NamedRange
     Public Sub New(ByVal name As String, ByVal value As Object, ByVal recordID As String, ByVal fieldFile As Files.OldIniFile)
         Me.Value = value
         Me.RecordID = recordID
-        name = name.Substring(name.LastIndexOf("!") + 1)
+        name = LocalName(name)
         Dim section As String = Nothing
         If name.Length > 6 AndAlso name.StartsWith("ACT_", StringComparison.Ordinal) AndAlso name(5) = "_" Then
             Select Case name(4)
@@ -29,4 +29,9 @@ Public Class NamedRange
             FieldRealName = fieldFile.GetKeyValue(section, field)
         End If
     End Sub
+
+    ''' <summary>The name without its sheet in front: "Sheet1!ACT_C_Last??Name" gives "ACT_C_Last??Name".</summary>
+    Friend Shared Function LocalName(ByVal name As String) As String
+        Return name.Substring(name.LastIndexOf("!") + 1)
+    End Function
 End Class

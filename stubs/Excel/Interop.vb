@@ -441,6 +441,9 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Name
+        ''' <summary>A sheet name that a reference takes without quotes.</summary>
+        Private Const PlainSheet As String = "[A-Za-z_][A-Za-z0-9_.]*"
+
         Friend ReadOnly Sheet As Worksheet
         Friend ReadOnly LocalName As String
 
@@ -455,7 +458,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>As Excel names a name of a sheet: "Sheet1!Print_Area", "'Q1 Sales'!Total".</summary>
         Public ReadOnly Property Name As String
             Get
-                If Regex.IsMatch(Sheet.Name, "^[A-Za-z_][A-Za-z0-9_.]*$") Then Return Sheet.Name & "!" & LocalName
+                If Regex.IsMatch(Sheet.Name, "^" & PlainSheet & "$") Then Return Sheet.Name & "!" & LocalName
                 Return "'" & Sheet.Name.Replace("'", "''") & "'!" & LocalName
             End Get
         End Property
@@ -465,7 +468,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' plain one, 3 the cells. Like Excel, throws where a sheet name that isn't plain is not quoted.
         ''' </summary>
         Friend Shared Function Reference(ByVal refersTo As String) As Match
-            Dim m = Regex.Match(refersTo, "^=(?:'((?:[^']|'')+)'|([A-Za-z_][A-Za-z0-9_.]*))!(\$?[A-Za-z]{1,3}\$?[0-9]+(?::\$?[A-Za-z]{1,3}\$?[0-9]+)?)$")
+            Dim m = Regex.Match(refersTo, "^=(?:'((?:[^']|'')+)'|(" & PlainSheet & "))!(\$?[A-Za-z]{1,3}\$?[0-9]+(?::\$?[A-Za-z]{1,3}\$?[0-9]+)?)$")
             If Not m.Success Then Throw New ArgumentException("The formula contains an error: " & refersTo)
             Return m
         End Function
