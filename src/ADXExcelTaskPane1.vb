@@ -44,7 +44,7 @@ Public Class ADXExcelTaskPane1
 
     Private Sub btnInsert_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnInsert.Click
         ' Left as Nothing, it adds nothing when concatenated.
-        Dim prependExcelAct As String = Nothing
+        Dim separator As String = Nothing
 
         If lstFields.SelectedIndex = -1 Then
             System.Windows.Forms.MessageBox.Show("Please select a field!", "Advanced Excel Templates II")
@@ -68,9 +68,9 @@ Public Class ADXExcelTaskPane1
                         refCell.Value = GetValueToDisplay()
                     ElseIf res = DialogResult.No Then
                         If refCell.Value.ToString() <> String.Empty AndAlso Not refCell.Value.ToString().EndsWith(" ") Then
-                            prependExcelAct = " "
+                            separator = " "
                         End If
-                        refCell.Value = refCell.Value & prependExcelAct & GetValueToDisplay()
+                        refCell.Value = refCell.Value & separator & GetValueToDisplay()
                     ElseIf res = DialogResult.Cancel Then
                         Exit Sub
                     End If
@@ -422,7 +422,7 @@ Public Class ADXExcelTaskPane1
         End If
     End Sub
 
-    Private Sub MergeFieldTaskPaneEQIM_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.VisibleChanged
+    Private Sub MergeFieldTaskPane_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.VisibleChanged
         If Me.Visible Then
             ' The pane may be shown many times, and InitializePane only does its work the first
             ' time.

@@ -390,7 +390,7 @@ Public Class AddinModule
         ' CurDir is captured so the current drive and folder can be restored after the dialog.
         ' ChDir does not change the current drive, so ChDrive runs first using the path's first
         ' letter.
-        Dim curDrive As String = CurDir
+        Dim formerFolder As String = CurDir
         If templateSavePath <> String.Empty Then
             Try
                 ChDrive(Left(templateSavePath, 1))
@@ -431,14 +431,13 @@ Public Class AddinModule
         End Try
 
         Try
-            ' curDrive holds the whole former directory. ChDrive uses only its first letter, and
-            ' ChDir restores the full folder.
-            ChDrive(curDrive)
+            ' ChDrive uses only the folder's first letter, and ChDir restores the full folder.
+            ChDrive(formerFolder)
         Catch ex As Exception
 
         End Try
         Try
-            ChDir(curDrive)
+            ChDir(formerFolder)
         Catch ex As Exception
 
         End Try
@@ -460,7 +459,7 @@ Public Class AddinModule
 
     Private Sub btnSaveAsAndUpdateHistory_OnClick(ByVal sender As Object, ByVal control As AddinExpress.MSO.IRibbonControl, ByVal pressed As Boolean) Handles btnSaveAsAndUpdateHistory.OnClick
         Dim wrkBook As Excel.Workbook = ExcelApp.ActiveWorkbook
-        Dim curDrive As String = CurDir
+        Dim formerFolder As String = CurDir
         Try
             ChDrive(Left(saveDocumentFolder, 1))
 
@@ -526,14 +525,14 @@ Public Class AddinModule
         End If
 
         Try
-            ChDrive(curDrive)
+            ChDrive(formerFolder)
 
         Catch ex As Exception
 
         End Try
 
         Try
-            ChDir(curDrive)
+            ChDir(formerFolder)
 
         Catch ex As Exception
 
@@ -603,15 +602,13 @@ Public Class AddinModule
                 returnDataFI = Me.GetNextReturnFile(returnDataFI)
             End If
 
-            ' This local sw hides the log writer field. Inside this block, sw means the data file,
-            ' so a log line written here would end up in the data file.
-            Dim sw As StreamWriter = New StreamWriter(returnDataFI.FullName, False)
-            sw.AutoFlush = True
+            Dim writer As StreamWriter = New StreamWriter(returnDataFI.FullName, False)
+            writer.AutoFlush = True
 
             Dim iniSheetFile As New Files.OldIniFile(sheetFile)
 
-            sw.WriteLine("[Records]")
-            sw.WriteLine(String.Format("Type={0}", currentTemplateType.ToString))
+            writer.WriteLine("[Records]")
+            writer.WriteLine(String.Format("Type={0}", currentTemplateType.ToString))
             Dim valueCounter As Integer = 0
 
             ' Without the field list nothing is written and valueCounter stays 0, so the file is
@@ -655,10 +652,10 @@ Public Class AddinModule
                                 ' collection, so the same record ID that appears in two separate
                                 ' runs gets two [ID] headers.
                                 If currentRecordID = String.Empty OrElse currentRecordID <> namedRange.RecordID Then
-                                    sw.WriteLine(String.Format("[{0}]", namedRange.RecordID))
+                                    writer.WriteLine(String.Format("[{0}]", namedRange.RecordID))
                                     currentRecordID = namedRange.RecordID
                                 End If
-                                sw.WriteLine(String.Format("{0}={1}", namedRange.FieldRealName, namedRange.Value))
+                                writer.WriteLine(String.Format("{0}={1}", namedRange.FieldRealName, namedRange.Value))
 
                             Next
                         End If
@@ -668,7 +665,7 @@ Public Class AddinModule
                 Next
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(wrkBook)
             End If
-            sw.Close()
+            writer.Close()
 
             ' An empty result removes the file just created and returns Nothing.
             If valueCounter = 0 Then

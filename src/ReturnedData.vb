@@ -50,20 +50,20 @@ Public Class ReturnedData
     End Sub
 
     Public Shared Function GetReturnedData(ByVal stringValue As String) As ReturnedData
-        Dim i As New ReturnedData
-        Dim ss() As String
+        Dim returned As New ReturnedData
+        Dim fields() As String
         ' At least eight ^-separated fields, as ToString writes them, are required, or indexing
         ' throws; a ^ inside Regarding or a path shifts every later field.
-        ss = Split(stringValue, "^")
-        i.ReturnType = CType(ss(0), TypeOfReturn)
-        i.MainSourceRecordType = CType(ss(1), TypeOfMainSourceRecord)
-        i.MainRecordID = ss(2)
+        fields = Split(stringValue, "^")
+        returned.ReturnType = CType(fields(0), TypeOfReturn)
+        returned.MainSourceRecordType = CType(fields(1), TypeOfMainSourceRecord)
+        returned.MainRecordID = fields(2)
         ' Numeric text converts with nonzero as True, so "-1" reads back as True.
-        i.Attach = CType(ss(3), Boolean)
-        i.CreateHistory = CType(ss(4), Boolean)
-        i.Regarding = ss(5)
-        i.AttachmentPath = ss(6)
-        i.DataFileName = ss(7)
-        Return i
+        returned.Attach = CType(fields(3), Boolean)
+        returned.CreateHistory = CType(fields(4), Boolean)
+        returned.Regarding = fields(5)
+        returned.AttachmentPath = fields(6)
+        returned.DataFileName = fields(7)
+        Return returned
     End Function
 End Class
