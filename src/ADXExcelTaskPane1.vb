@@ -47,7 +47,7 @@ Public Class ADXExcelTaskPane1
         Dim separator As String = Nothing
 
         If lstFields.SelectedIndex = -1 Then
-            System.Windows.Forms.MessageBox.Show("Please select a field!", "Advanced Excel Templates II")
+            System.Windows.Forms.MessageBox.Show("Please select a field!", applicationName)
             Exit Sub
         End If
 
@@ -63,7 +63,7 @@ Public Class ADXExcelTaskPane1
                     refCell.Value() = GetValueToDisplay()
                 Else
                     ' Ask if we need to overwrite the cell
-                    Dim res As DialogResult = MessageBox.Show("Do you want to overwrite the current cell?" & vbCr & "Click Yes to overwrite or No to append to the cell content.", "Advanced Excel Templates II", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2)
+                    Dim res As DialogResult = MessageBox.Show("Do you want to overwrite the current cell?" & vbCr & "Click Yes to overwrite or No to append to the cell content.", applicationName, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2)
                     If res = DialogResult.Yes Then
                         refCell.Value = GetValueToDisplay()
                     ElseIf res = DialogResult.No Then
@@ -85,7 +85,7 @@ Public Class ADXExcelTaskPane1
                 If aryNames.Count > 0 Then
                     ' Existing ACT_ names on this cell are deleted only on Yes. No leaves the cell
                     ' unchanged.
-                    Dim resToDelete As DialogResult = MessageBox.Show("The cell already contains an Excel->ACT Field. Do you want to overwrite it?", "Advanced Excel Templates II", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2)
+                    Dim resToDelete As DialogResult = MessageBox.Show("The cell already contains an Excel->ACT Field. Do you want to overwrite it?", applicationName, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2)
                     If resToDelete = DialogResult.Yes Then
                         Dim ii As Integer
                         For ii = 0 To aryNames.Count - 1
@@ -121,7 +121,7 @@ Public Class ADXExcelTaskPane1
                 ' The field name is encoded so Excel accepts it as a defined name. Spaces become
                 ' "??", so Contact "Last Name" becomes "ACT_C_Last??Name". Changing any token
                 ' changes every stored name.
-                AppendName = String.Format("ACT_{0}_{1}", sPrefix, Replace(CType(lstFields.Items(lstFields.SelectedIndex), String), " ", "??"))
+                AppendName = String.Format("ACT_{0}_{1}", sPrefix, Replace(lstFields.Items(lstFields.SelectedIndex), " ", "??"))
                 AppendName = Replace(AppendName, "/", "?..?")
                 ' Spaces are replaced before "/" and "-", and neither replacement produces a
                 ' character a later step would match again.
@@ -129,7 +129,7 @@ Public Class ADXExcelTaskPane1
                 ' ExistsName searches the whole workbook, so each encoded field can be mapped to
                 ' at most one cell.
                 If ExistsName(AppendName) Then
-                    MessageBox.Show("Another cell is already mapped to this field!", "Advanced Excel Templates II", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    MessageBox.Show("Another cell is already mapped to this field!", applicationName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Exit Sub
                 End If
 
@@ -191,8 +191,8 @@ Public Class ADXExcelTaskPane1
                     tmpIniFields = CurrentInstance.iniFieldFile.GetSectionKeys("OppFields")
                 ' Variables have a fixed list of two entries, so tmpIniFields stays Nothing.
                 Case TypeOfRecord.Variable
-                    lstFields.Items.Add("Today's Date")
-                    lstFields.Items.Add("AutoNumber")
+                    lstFields.Items.Add(TODAYS_DATE)
+                    lstFields.Items.Add(AUTONUMBER)
             End Select
             If tmpIniFields IsNot Nothing Then
                 For i = 0 To tmpIniFields.Count - 1
@@ -240,7 +240,7 @@ Public Class ADXExcelTaskPane1
             ' successive rows.
             currentRowNumber = GetNextValue(sPrefix, lstFields.Items(lstFields.SelectedIndex))
             If currentRowNumber = 0 Then
-                MsgBox("You've reached the limit of rows you can insert!", MsgBoxStyle.Exclamation, "Advanced Excel Templates II")
+                MsgBox("You've reached the limit of rows you can insert!", MsgBoxStyle.Exclamation, applicationName)
                 Return Nothing
             Else
                 sSuffix = ".Row" & currentRowNumber & "]]"
@@ -307,8 +307,6 @@ Public Class ADXExcelTaskPane1
         If names.Count > 0 Then
             Dim aryAllNames As New List(Of String)
             Dim ii As Integer
-            For ii = 0 To names.Count - 1
-            Next
 
             Dim objName As Excel.Name
             ' Names are copied into a list before testing, because the Catch below deletes names

@@ -492,11 +492,11 @@ Public Class AddinModule
 
 
             If fi.Exists Then
-                Dim prompt As String
+                Dim reply As MsgBoxResult
 
-                prompt = MsgBox("A file named '" & savedFileName & "' already exists in this location. Do you want to replace it?", MsgBoxStyle.OkCancel + MsgBoxStyle.Information + MsgBoxStyle.AbortRetryIgnore + MsgBoxStyle.DefaultButton2, Nothing)
+                reply = MsgBox("A file named '" & savedFileName & "' already exists in this location. Do you want to replace it?", MsgBoxStyle.YesNoCancel + MsgBoxStyle.Information + MsgBoxStyle.DefaultButton2, Nothing)
 
-                If prompt = vbNo Or prompt = vbCancel Then
+                If reply = vbNo Or reply = vbCancel Then
                     Exit Sub
                 End If
 
@@ -550,7 +550,7 @@ Public Class AddinModule
 
     Private Sub btnTransferData_OnClick(ByVal sender As Object, ByVal control As AddinExpress.MSO.IRibbonControl, ByVal pressed As Boolean) Handles btnTransferData.OnClick
 
-        If MessageBox.Show("Are you sure you want to transfer the data contained in Mapped cells back to ACT!?", Me.applicationName, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
+        If MessageBox.Show("Are you sure you want to transfer the data contained in Mapped cells back to ACT!?", applicationName, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
 
 
             Dim returnDataFile = CreateTransferDataFile()
@@ -566,7 +566,7 @@ Public Class AddinModule
                     .SendToRegistry()
                 End With
             Else
-                MessageBox.Show("Unable to create the data file containing values to be returned to ACT!", Me.applicationName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                MessageBox.Show("Unable to create the data file containing values to be returned to ACT!", applicationName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 
             End If
         End If
